@@ -86,7 +86,40 @@ Public Class Game1
     ''' </summary>
     Public Sub New()
         graphics = New GraphicsDeviceManager(Me)
+        ' Render, the backdrop, the mouse area and the crosshair all assume a 360 × 360 view.
+        graphics.PreferredBackBufferWidth = 360
+        graphics.PreferredBackBufferHeight = 360
         Content.RootDirectory = "Content"
+    End Sub
+
+    ''' <summary>
+    ''' Initialize: opens the Pad, makes the camera, the integrators and the stopwatch, loads the
+    ''' content, and builds the first scene for today in the mode the Pad's radio shows.
+    ''' </summary>
+    Protected Overrides Sub Initialize()
+
+        Pad = New Form1
+        Pad.Show()
+        Dim m As New Matrix(4)
+        MC = New MouseCamera(m.UnitMat, 360, 360, YR, PR, RR, ZR)
+        rk = New RngKt
+        el = New Euler
+        stopw = New Stopwatch
+        MyBase.Initialize()
+
+        ' The designer queued one MSG_RBTN_CHG when it checked RadioButton1; the scene is built
+        ' here instead, so that message is dropped.
+        Pad.MsgCue.Clear()
+        Pad.SenderCue.Clear()
+        Pad.EventArgsCue.Clear()
+        BK = Pad.RadioButton1.Checked
+        dat = DateTime.Today
+        If Not BK Then
+            InitRelative(False)
+        Else
+            InitKepler(False)
+        End If
+
     End Sub
 
     ''' <summary>
@@ -156,27 +189,27 @@ Public Class Game1
         While Pad.MsgCue.Count <> 0
             ' While an init runs, messages are still dequeued but dropped.
             If Not bStart Then
-                Select Case Pad.MsgCue.buf.Item(0).Msg
-                    Case ENumPadMsg.Undefined
-                    Case ENumPadMsg.ButtonRESET
-                        ButtonRESET_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ButtonTURN
-                        ButtonTURN_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ButtonSTOP
-                        ButtonSTOP_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ButtonSTART
-                        ButtonSTART_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ButtonRUN
-                        ButtonRUN_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ButtonPAUSE
-                        ButtonPAUSE_Click(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.RadioButton1
-                        RadioButton1_CheckedChanged(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.CheckBox1
-                        CheckBox1_CheckedChanged(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.ListBox1
-                        ListBox1_CheckedChanged(Pad.SenderCue.buf.Item(0).Obj, Pad.EventArgsCue.buf.Item(0).e)
-                    Case ENumPadMsg.WM_DESTROY
+                Select Case Pad.MsgCue.buf(0).Msg
+                    Case ENumPadMsg.MSG_NULL
+                    Case ENumPadMsg.MSG_BTN1_CLK
+                        ButtonRESET_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_BTN2_CLK
+                        ButtonTURN_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_BTN3_CLK
+                        ButtonSTOP_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_BTNSTART_CLK
+                        ButtonSTART_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_BTNRUN_CLK
+                        ButtonRUN_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_BTNPAUSE_CLK
+                        ButtonPAUSE_Click(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_RBTN_CHG
+                        RadioButton1_CheckedChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_CBOX_CHG
+                        CheckBox1_CheckedChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_LBOX_CHG
+                        ListBox1_CheckedChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                    Case ENumPadMsg.MSG_CLOSE
                         Me.Exit()
                 End Select
             End If
@@ -1651,7 +1684,7 @@ Public Class Game1
         r3d.Render(SB, white, 360, 360, 180, 180, True)
 
         DragLine(SB)
-        SetInfoKepler()
+        SetInfo()
         SetRate()
 
     End Sub

@@ -36,7 +36,7 @@ Public Class MyRandom
             nmax = nmin
             nmin = tmp
         End If
-        XORSRandom = CInt(value * (CDbl(nmax) - nmin + 1))
+        XORSRandom = nmin + CInt(Math.Floor(Math.Abs(value) * (CDbl(nmax) - nmin + 1)))
     End Function
     Public Function DoubleXORSRandom() As Double
         Dim value As Double = (xorsRand() Mod Integer.MaxValue) / 2147483647

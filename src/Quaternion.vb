@@ -272,10 +272,10 @@ Public Class Quaternion
 				s = Math.Sin(theta * t) / Math.Sin(theta)
 			End If
 		End If
-		r.q.x(0) = (Me.q.x(0) * denom + q.q.x(0) * s) * n
-		r.q.x(1) = (Me.q.x(1) * denom + q.q.x(1) * s) * n
-		r.q.x(2) = (Me.q.x(2) * denom + q.q.x(2) * s) * n
-		r.q.x(3) = (Me.q.x(3) * denom + q.q.x(3) * s) * n
+		r.q.x(0) = Me.q.x(0) * denom + q.q.x(0) * s * n
+		r.q.x(1) = Me.q.x(1) * denom + q.q.x(1) * s * n
+		r.q.x(2) = Me.q.x(2) * denom + q.q.x(2) * s * n
+		r.q.x(3) = Me.q.x(3) * denom + q.q.x(3) * s * n
 
 		Return r
 

@@ -562,6 +562,9 @@ Public Class Vector
         If a.bHomo Then
             a = a.Homogeneous.ToNormal
         End If
+        If axis.bHomo Then
+            axis = axis.Homogeneous.ToNormal
+        End If
         '単位ベクトルにする
         axis = axis / axis.Abs
         ReDim xa(2)
@@ -624,8 +627,8 @@ Public Class Vector
     Public Function DistanceDotLine(ByVal p As Vector, ByVal a As Vector, ByVal b As Vector) As Double
         Dim ab As Vector = b - a
         Dim ap As Vector = p - a
-        Dim dist As Double = ab.Abs
-        Dim h As Double = ab.ProjectAxis(ap).Abs
+        Dim dist As Double = ap.Abs
+        Dim h As Double = ap.ProjectAxis(ab).Abs
         ' Guards the Pythagorean step: when rounding makes h exceed dist, it returns 0 instead of
         ' taking the square root of a negative.
         If dist < h Then
@@ -795,7 +798,7 @@ Public Class Vector
         Next i
         ret.q.x(0) = -x(0) * x(0)
         For i As Integer = 1 To 3
-            a += x(i) * x(i)
+            ret.q.x(0) += x(i) * x(i)
         Next i
         ret.q.x(0) = ret.q.x(0) / a
         For i As Integer = 1 To 3
