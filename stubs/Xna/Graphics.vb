@@ -73,12 +73,18 @@ Namespace Microsoft.Xna.Framework.Graphics
                     g.DrawImageUnscaled(src, 0, 0)
                 End Using
                 t.Width = bmp.Width : t.Height = bmp.Height
-                ReDim t.Pixels(t.Width * t.Height - 1)
-                Dim bits As BitmapData = bmp.LockBits(New System.Drawing.Rectangle(0, 0, t.Width, t.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
-                Marshal.Copy(bits.Scan0, t.Pixels, 0, t.Pixels.Length)
-                bmp.UnlockBits(bits)
+                t.Pixels = PixelsOf(bmp)
             End Using
             Return t
+        End Function
+
+        ''' <summary>The ARGB pixels of a 32-bit ARGB bitmap, row by row.</summary>
+        Friend Shared Function PixelsOf(bmp As Bitmap) As Integer()
+            Dim px(bmp.Width * bmp.Height - 1) As Integer
+            Dim bits As BitmapData = bmp.LockBits(New System.Drawing.Rectangle(0, 0, bmp.Width, bmp.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+            Marshal.Copy(bits.Scan0, px, 0, px.Length)
+            bmp.UnlockBits(bits)
+            Return px
         End Function
     End Class
 
@@ -151,10 +157,7 @@ Namespace Microsoft.Xna.Framework.Graphics
                 Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
                     g.DrawString(text, f, Brushes.White, 0, 0)
                 End Using
-                Dim px(w * h - 1) As Integer
-                Dim bits As BitmapData = bmp.LockBits(New System.Drawing.Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
-                Marshal.Copy(bits.Scan0, px, 0, px.Length)
-                bmp.UnlockBits(bits)
+                Dim px() As Integer = Texture2D.PixelsOf(bmp)
                 Dim x0 As Integer = CInt(Math.Floor(position.X - origin.X * scale.X)), y0 As Integer = CInt(Math.Floor(position.Y - origin.Y * scale.Y))
                 For y As Integer = 0 To h - 1
                     For x As Integer = 0 To w - 1
