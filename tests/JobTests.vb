@@ -113,15 +113,24 @@ Public Class JobTests
             s.Frames(1)
             Assert.NotEqual(before, mc.m.x(1).x(1))
 
-            ' Put the camera beside Jupiter, flying: the next frame arrives.
+            ' Put the camera 0.01 AU sunward of Jupiter, flying: the next frame arrives.
             Dim jupiter As Vector = CType(s.Field("mp"), MassPoint())(5).x
+            Dim k As Double = 1.0 - 0.01 * AU / jupiter.Abs
             For i As Integer = 0 To 2
-                mc.m.x(i + 1).x(0) = jupiter.x(i) + 1000000.0
+                mc.m.x(i + 1).x(0) = jupiter.x(i) * k
             Next
             mc.Accel = 0.001
             s.Frames(1)
             Assert.Equal(0, list.SelectedIndex)
             Assert.Equal(0.0, mc.Accel)
+
+            ' Jupiter is seen at the centre of the game window, over the placeholders drawn there.
+            Dim game As Form = Application.OpenForms.Cast(Of Form)().First(Function(f) Not TypeOf f Is Form1)
+            Using shot As New Drawing.Bitmap(360, 360)
+                game.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, 360, 360))
+                Dim p As Drawing.Color = shot.GetPixel(180, 180)
+                Assert.True(p.G > 100 AndAlso p.B < p.G, p.ToString())
+            End Using
         End Using
     End Sub
 
