@@ -79,7 +79,7 @@ Public Class Euler
     ''' <summary>
     ''' Adds 2^(n-1) to the 52-bit mantissa, so n = 1 steps a positive double up one unit in the
     ''' last place: 1.0 becomes 1.0000000000000002. A carry into bit 4 of byte 6 raises the exponent
-    ''' bits held in byte 6 by one and wraps the mantissa.
+    ''' by one, byte 7 taking the carry out of byte 6's exponent bits, and wraps the mantissa.
     ''' </summary>
     Public Function DoubleCeil(d As Double, n As Integer) As Double
         Dim db As Byte() = Double2Bytes(d)
@@ -95,6 +95,7 @@ Public Class Euler
             ee += 1
             Dim eb As Byte() = Exponent2Bytes(ee)
             db = AndExponent(db, eb)
+            If ee > 15 Then db(7) += CByte(1)
         End If
         db = AndFraction(db, fb)
         Return Bytes2Double(db)
@@ -498,10 +499,11 @@ Public Class Euler
             For j As Integer = 0 To mp(i).x.x.Length - 1
                 mp(i).x.x(j) += mp(i).v.x(j) * dt * CNST_C
             Next
-            ' rdx takes the distances held in r, measured before positions moved this frame.
+            ' rdx takes the distances held in r, measured before positions moved this frame. Only
+            ' r(i, j) with i < j is written, and it serves both halves.
             For j As Integer = i To mp.Length - 1
                 rdx(i, j) = r(i, j)
-                rdx(j, i) = r(j, i)
+                rdx(j, i) = r(i, j)
             Next
         Next
     End Sub

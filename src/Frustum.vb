@@ -47,6 +47,7 @@ Public Class Frustum
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        If Not TypeOf obj Is Frustum Then Return False
         Dim rv As Integer = Me.CompareTo(obj)
         If rv = 0 Then
             Return True
@@ -56,6 +57,7 @@ Public Class Frustum
     End Function
 
     Public Shared Operator =(ByVal lh As Frustum, ByVal rh As Frustum) As Boolean
+        If lh Is Nothing Or rh Is Nothing Then Return lh Is rh
         Dim rv As Integer = lh.CompareTo(rh)
         If rv = 0 Then
             Return True

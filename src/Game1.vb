@@ -314,9 +314,11 @@ Public Class Game1
 
     Private Sub ButtonRUN_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        ' dt is in seconds; the text box gives hours per step. Parse throws on text that is
-        ' not a number.
-        dt = 3600.0 * Double.Parse(Pad.TextBoxSpeed.Text)
+        ' dt is in seconds; the text box gives hours per step. Text that is not a number leaves
+        ' the pace and the mode as they were.
+        Dim hours As Double
+        If Not Double.TryParse(Pad.TextBoxSpeed.Text, hours) Then Exit Sub
+        dt = 3600.0 * hours
         speed = dt
 
         If Not BK Then
@@ -987,7 +989,8 @@ Public Class Game1
             ' The data file is read as Shift-JIS; the names in it are decoded with that
             ' encoding.
             Dim sjisEnc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift-JIS")
-            Dim sr As New System.IO.StreamReader(csvpath, sjisEnc)
+            ' Using closes the file even when a row fails to parse.
+            Using sr As New System.IO.StreamReader(csvpath, sjisEnc)
 
             Dim a As Integer = 0
             While Not sr.EndOfStream
@@ -1008,9 +1011,8 @@ Public Class Game1
                     Next
                 Next
 
-                ' Lines whose first field starts with # are skipped. An empty line has no
-                ' first character, so this indexing throws on it.
-                Dim fo As Char = values(0)(0)
+                ' Lines whose first field starts with # are skipped, and so are empty lines.
+                Dim fo As Char = If(values(0) = "", "#"c, values(0)(0))
                 If fo.ToString() <> "#" Then
 
                     Dim nam As String = values(0)
@@ -1061,7 +1063,7 @@ Public Class Game1
                 End If
             End While
 
-            sr.Close()
+            End Using
 
         Else
 

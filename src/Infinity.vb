@@ -37,6 +37,7 @@ Public Class Infinity
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        If Not TypeOf obj Is Infinity Then Return False
         Dim flag As Integer = CompareTo(obj)
         If(flag = 0) Then
             Return True
@@ -46,6 +47,7 @@ Public Class Infinity
     End Function
 
     Public Shared Operator =(ByVal lh As Infinity, ByVal rh As Infinity) As Boolean
+        If lh Is Nothing Or rh Is Nothing Then Return lh Is rh
         Dim flag As Integer = lh.CompareTo(rh)
         If(flag = 0) Then
             Return True

@@ -15,7 +15,8 @@ Public Class Light
     Public Function Clone() As Object Implements System.ICloneable.Clone
         Dim t As New Light
         t.acol = acol
-        t.px = px.Clone
+        ' A light made by New() has no local position, and its copy has none either.
+        If px IsNot Nothing Then t.px = px.Clone
         t.pcol = pcol
         ' The array copy keeps the clone's coefficients apart from this light's.
         t.kd = kd.Clone

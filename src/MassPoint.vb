@@ -21,24 +21,24 @@ Public Class MassPoint
     Public w1 As Vector
     Public a As Vector
     ''' <summary>
-    ''' The vectors made by New(n) are all replaced by assignment from this instance's fields. The
-    ''' result therefore holds the same field values, not fresh ones.
+    ''' Every vector is cloned, so a step that changes the copy's vectors in place leaves this
+    ''' instance as it was.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
         Dim m As MassPoint = New MassPoint(Me.x.x.Length)
         m.mass = Me.mass
         m.r = Me.r
-        m.x = Me.x
-        m.v = Me.v
+        m.x = Me.x.Clone
+        m.v = Me.v.Clone
         m.va = Me.va
-        m.x0 = Me.x0
-        m.x1 = Me.x1
-        m.v1 = Me.v1
-        m.v2 = Me.v2
-        m.vn = Me.vn
-        m.w = Me.w
-        m.w1 = Me.w1
-        m.a = Me.a
+        m.x0 = Me.x0.Clone
+        m.x1 = Me.x1.Clone
+        m.v1 = Me.v1.Clone
+        m.v2 = Me.v2.Clone
+        m.vn = Me.vn.Clone
+        m.w = Me.w.Clone
+        m.w1 = Me.w1.Clone
+        m.a = Me.a.Clone
         Return m
     End Function
 

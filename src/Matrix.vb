@@ -24,7 +24,7 @@ Public Class Matrix
             If lh.x.Length <> rh.x.Length Or lh.x(0).x.Length <> rh.x(0).x.Length Then
                 epsilon = epsilon Or (1 << 0)
             End If
-            For i = 0 To lh.x.Length - 1
+            For i = 0 To Math.Min(lh.x.Length, rh.x.Length) - 1
                 If Not (lh.x(i) = rh.x(i)) Then epsilon = epsilon Or (2 << i)
             Next
             Return epsilon
@@ -260,6 +260,7 @@ Public Class Matrix
             ' skipped.
             If m = n Then Return 0
         End If
+        If mx.x(m - 1).x(m - 1) = 0.0 Then Return 2
         a = 1.0 / mx.x(m - 1).x(m - 1)
         For i As Integer = m To n - 1
             mx.x(m - 1).x(i) *= a
@@ -456,7 +457,7 @@ Public Class Matrix
         Dim ret As New Matrix(x.Length, x(0).x.Length)
         Dim pivot As Double
         ret = ret.UnitMat
-        If (ret.x.Length <> ret.x(0).x.Length) Then Return ret
+        If (x.Length <> x(0).x.Length) Then Return ret
         Dim mx As Matrix = DirectCast(Me.Clone, Matrix)
         Dim n As Integer = ret.x.Length - 1
 

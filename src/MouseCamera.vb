@@ -41,6 +41,7 @@ Public Class MouseCamera
         pntr.m = m.Clone
         pntr.YawRate = YawRate : pntr.PitchRate = PitchRate : pntr.RollRate = RollRate : pntr.ZoomRate = ZoomRate
         pntr.Width = Width : pntr.Height = Height
+        pntr.Accel = Accel
         pntr.bd = bd
         pntr.bm = bm
         Return pntr

@@ -53,7 +53,8 @@ Public Class MyQueue(Of T As {IComparable, ICloneable})
         Count = 0
     End Sub
     Public Sub Remove(a As Integer)
-        If a < Count Then
+        ' An index outside 0..Count - 1, such as IndexOf's -1 for an item not held, removes nothing.
+        If 0 <= a And a < Count Then
             For i = a To Count - 2
                 buf(i) = buf(i + 1).Clone
             Next

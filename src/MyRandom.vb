@@ -1,6 +1,6 @@
 ''' <summary>
-''' Xorshift generator over four Integer words. &gt;&gt; on Integer is arithmetic, so the sign bit
-''' is copied in.
+''' Xorshift generator over four Integer words. &gt;&gt; on Integer is arithmetic, so each right
+''' shift masks off the copied sign bits to shift in zeros.
 ''' </summary>
 Public Class MyRandom
     Private xors As Integer = 123456789
@@ -24,7 +24,7 @@ Public Class MyRandom
     Public Function xorsRand() As Integer
         Dim t As Integer = xors Xor (xors << 11)
         xors = y : y = z : z = w
-        w = w Xor (w >> 19) Xor (t Xor (t >> 8))
+        w = w Xor ((w >> 19) And &H1FFF) Xor (t Xor ((t >> 8) And &HFFFFFF))
         Return w
     End Function
     Public Function XORSRandom(nmin As Integer, nmax As Integer) As Integer

@@ -106,9 +106,8 @@ Public Class PadObject
         Dim SrcA As PadObject = Me
         Dim SrcB As PadObject = DirectCast(obj, PadObject)
 
-        ' Both operands are typed Object, so this = is resolved at run time from the actual types
-        ' of the two values.
-        If Not (SrcA.Obj = SrcB.Obj) Then res = res Or 1
+        ' Object.Equals takes Nothing on either side; a control equals only itself.
+        If Not Object.Equals(SrcA.Obj, SrcB.Obj) Then res = res Or 1
 
         Return res
     End Function
@@ -177,8 +176,9 @@ Public Class PadEventArgs
         Dim SrcB As PadEventArgs = DirectCast(obj, PadEventArgs)
 
         ' The stored EventArgs decides equality through its own Equals. Plain EventArgs compares
-        ' references, so two separate instances count as different.
-        If Not SrcA.e.Equals(SrcB.e) Then res = res Or 1
+        ' references, so two separate instances count as different. A close request holds
+        ' Nothing, which equals only Nothing.
+        If Not Object.Equals(SrcA.e, SrcB.e) Then res = res Or 1
 
         Return res
     End Function

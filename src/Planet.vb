@@ -38,6 +38,7 @@ Public Class Planet
         o.m_s = m_s
         o.m_i = m_i
         o.m_w = m_w
+        o.m_mv = m_mv
         o.CNST_C = CNST_C
         o.m_m = m_m
         o.m_r = m_r

@@ -367,7 +367,7 @@ Public Class Render3D
 		dtdx = (p1.x(2) - p0.x(2)) / (p1.x(0) - p0.x(0))
 		If Double.IsNaN(dtdx) Or Double.IsInfinity(dtdx) Then : dtdx = p1.x(2) - p0.x(2) : End If
 
-		dz0 = p0.x(0) - clip0.x(0) : dz1 = p1.x(0) - clip1.x(0)
+		dz0 = clip0.x(0) - p0.x(0) : dz1 = clip1.x(0) - p1.x(0)
 		clip0.x(2) = dz0 * dtdx + p0.x(2) : clip1.x(2) = dz1 * dtdx + p1.x(2)
 		p0 = clip0 : p1 = clip1
 		Return 1
@@ -603,14 +603,15 @@ Public Class Render3D
 		If maxx < p3.x(0) Then : maxx = CInt(p3.x(0)) : End If
 		sz = v1.x(3) : sr = v1.x(3)
 
-		' yr stops one row above the lowest vertex and is then clamped to the view's bottom row.
+		' yr stops one row above the lowest vertex and is then clamped to the view's bottom row. A
+		' top vertex above the view moves yl down to the view's top row, the edges with it.
 		yl = CInt(p1.x(1)) : yr = CInt(p3.x(1) - 1)
 		If yl < -h / 2 + t Then
 			y = -h / 2 + t : ofs = y - yl
 			If p2.x(1) < y Then : sx = p2.x(0) : sz = v2.x(3) : dzsx = dx3 : dzsy = dz3 : ofs = CInt(y - p2.x(1))
 			Else : dzsx = dx1 : dzsy = dz1
 			End If
-			sx += dzsx * ofs : sz += dzsy * ofs : sl += dx2 * ofs : sr += dz2 * ofs
+			sx += dzsx * ofs : sz += dzsy * ofs : sl += dx2 * (y - yl) : sr += dz2 * (y - yl) : yl = y
 		End If
 		If h / 2 + t < yr Then : yr = CInt(h / 2 + t) : End If
 		For y = yl To yr
@@ -1022,7 +1023,7 @@ Public Class Render3D
 				buf1.x(0) = 1 : buf1.x(1) = -buf1.x(1) / buf1.x(3) : buf1.x(2) = -buf1.x(2) / buf1.x(3) : buf1.x(3) = pt2.x(3)
 			End If
 
-			If Sphr.buf(s2).v.tcol <> Color.Black And b Then : Call FillEllipse(SB, white, Sphr.buf(s2).v.vcol, w, h, l, t, pt1, pt2, Sphr.buf(s2).v.r, Sphr.buf(s2).v.mtr, bmtx1) : End If
+			If Sphr.buf(s2).v.tcol <> Color.Black And b Then : Call FillEllipse(SB, white, Sphr.buf(s2).v.tcol, w, h, l, t, pt1, pt2, Sphr.buf(s2).v.r, Sphr.buf(s2).v.mtr, bmtx1) : End If
 			Call DrawEllipse(SB, white, Sphr.buf(s2).v.vcol, w, h, l, t, pt1, pt2, Sphr.buf(s2).v.r, Sphr.buf(s2).v.mtr, bmtx1)
 			If blb Then
 				lblSphr(s2) = True : posSphr(s2) = CType(cpt.Clone, Vector)

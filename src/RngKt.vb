@@ -146,13 +146,14 @@ Public Class RngKt
             Dim lll As Long
             Dim bb() As Byte
             ' Only the low four exponent bits, held in the high nibble of byte 6, are read and
-            ' written back here; byte 7 passes through unchanged.
+            ' written back here; when they wrap, the carry goes into byte 7's exponent bits.
             lll = Bytes2Exponent(b)
             lll = lll + 1
 
             '引数bを処理し変換する
             bb = Exponent2Bytes(lll)
             b = AndExponent(b, bb)
+            If lll > 15 Then b(7) += CByte(1)
         End If
 
         ' Takes the 52 mantissa bits from b2 and the sign and exponent bits from b.
@@ -438,7 +439,7 @@ Public Class RngKt
         Dim tmp As Double
 
         If swa Or swc Then
-            For i = 0 To (n - 1)
+            For i = 0 To n
                 If swa Then
                     ' Each unordered pair is visited once with i < j. dx, nrm and r are filled
                     ' only for that order, and the ap(j,i) branch uses the negated dx(i,j).
@@ -645,10 +646,12 @@ Public Class RngKt
                 If dms = 2 Then
                     ' Starting from a zero velocity keeps cd = tanh(a·dt) < 1, so the increment is
                     ' exactly a·dt. The speed limit is applied only when the increments are
-                    ' combined at the end. Only dms 2 and 1 select an update here.
+                    ' combined at the end. Along a line (dms 0) the increment is a·dt itself.
                     v = VelocityAccl3D(New Vector(3), mp(i).a, dt)
                 ElseIf dms = 1 Then
                     v = VelocityAccl2D(New Vector(2), mp(i).a, dt)
+                ElseIf dms = 0 Then
+                    v = mp(i).a * dt
                 End If
                 For k = 0 To dms
                     im(x, i).x(k) = v.x(k)
@@ -677,6 +680,8 @@ Public Class RngKt
                 v = VelocityAccl3D(New Vector(3), mp(i).a, dt)
             ElseIf dms = 1 Then
                 v = VelocityAccl2D(New Vector(2), mp(i).a, dt)
+            ElseIf dms = 0 Then
+                v = mp(i).a * dt
             End If
             For k = 0 To dms
                 im(3, i).x(k) = v.x(k)
@@ -698,6 +703,10 @@ Public Class RngKt
                     Swv.x(k) = (av.x(k) + wv.x(k)) / 6
                 Next
                 mp(i).v1 = VelocityAdd2D(bwv, Swv)
+            ElseIf dms = 0 Then
+                Swv.x(0) = (av.x(0) + wv.x(0)) / 6
+                ' Along a line the relativistic sum is (u + w)/(1 + uw).
+                mp(i).v1 = (bwv + Swv) / (1 + bwv.x(0) * Swv.x(0))
             End If
         Next
         For i = 0 To n

@@ -57,17 +57,19 @@ Public Class Sphere
         Return ret
     End Function
     ''' <summary>
-    ''' Only Base is compared, and bit 0 is set when it differs. Two spheres with the same Base are
-    ''' therefore equal whatever their position, radius or colors.
+    ''' Only Base is compared, and spheres sort by it: negative, zero or positive as Base is less
+    ''' than, equal to or greater than the other's. Two spheres with the same Base are therefore
+    ''' equal whatever their position, radius or colors.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
         Dim ret As Integer = 0
         Dim lh As Sphere = Me
         Dim rh As Sphere = CType(obj, Sphere)
-        If lh.Base <> rh.Base Then ret = ret Or &H1
+        ret = lh.Base.CompareTo(rh.Base)
         Return ret
     End Function
     Public Overloads Overrides Function Equals(ByVal obj As Object) As Boolean
+        If Not TypeOf obj Is Sphere Then Return False
         Dim ret As Integer = CompareTo(obj)
         If ret = 0 Then Return True Else Return False
     End Function

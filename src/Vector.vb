@@ -41,7 +41,7 @@ Public Class Vector
         If a.x.Length <> b.x.Length Then
             ret = ret Or &H2
         End If
-        For i As Integer = 0 To a.x.Length - 1
+        For i As Integer = 0 To Math.Min(a.x.Length, b.x.Length) - 1
             If a.x(i) <> b.x(i) Then
                 ret = ret Or (&H4 << i)
             End If
@@ -518,6 +518,9 @@ Public Class Vector
             End If
         End If
         b = Dot(rh) / (Abs() * rh.Abs)
+        ' Rounding can put the cosine of (anti)parallel vectors just past ±1; a zero vector's NaN
+        ' passes through.
+        b = Math.Max(-1.0, Math.Min(1.0, b))
         Return Math.Acos(b) * a
     End Function
 
@@ -591,8 +594,10 @@ Public Class Vector
         c = New Vector(xc) * (1 - Math.Cos(theta))
         retVec = retVec + b + c
         '元が同次座標系であればその成分を返す
-        If Me.x.Length = 4 Then
+        If Me.bHomo Then
             retVec = retVec.ToHomo
+        ElseIf Me.x.Length = 4 Then
+            retVec = New Vector({retVec.x(0), retVec.x(1), retVec.x(2), Me.x(3)})
         End If
         Return retVec
     End Function
@@ -666,10 +671,12 @@ Public Class Vector
             va = vb * -1
         End If
         '平行なら直線と単一の点で距離を計算する。
-        If va.Dot(vb) * va.Dot(vb) = 1 Then
+        ' Rounding can leave the squared cosine of parallel directions just under 1. The line
+        ' through a0 along va stands for a degenerate first line.
+        If 1 - va.Dot(vb) * va.Dot(vb) < 0.000000000001 Then
             reta = a0
             retb = b0
-            Return DistanceDotLine(b0, a0, a1)
+            Return DistanceDotLine(b0, a0, a0 + va)
         End If
         aK = (1 / (1 - (va.Dot(vb) * va.Dot(vb)))) * ((va.Dot(ba)) + (va.Dot(vb) * vb.Dot(ab)))
         bK = (1 / (1 - (va.Dot(vb) * va.Dot(vb)))) * (vb.Dot(ab) + (va.Dot(vb) * va.Dot(ba)))
@@ -758,7 +765,7 @@ Public Class Vector
         Dim a, b, sita As Double
         Dim n As Vector
         Dim m As Matrix
-        n = ToNormal.NormalVec
+        n = New Vector({x(1), x(2), x(3)}).NormalVec
         sita = x(0)
         '回転角
         a = Math.Cos(sita) '余弦

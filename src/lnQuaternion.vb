@@ -34,6 +34,7 @@ Public Class LnQuaternion
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        If Not TypeOf obj Is LnQuaternion Then Return False
         Dim flag As Integer = CompareTo(obj)
         If(flag = 0) Then
             Return True
@@ -43,6 +44,7 @@ Public Class LnQuaternion
     End Function
 
     Public Shared Operator =(ByVal lh As LnQuaternion, ByVal rh As LnQuaternion) As Boolean
+        If lh Is Nothing Or rh Is Nothing Then Return lh Is rh
         Dim flag As Integer = lh.CompareTo(rh)
         If(flag = 0) Then
             Return True

@@ -28,6 +28,21 @@ Public Class BuildTests
     End Sub
 
     <Fact>
+    Sub QueuedEntriesCompareCloseRequestsAndControls()
+        Dim args As New MyQueue(Of PadEventArgs)
+        args.XEnqueue(New PadEventArgs)
+        args.XEnqueue(New PadEventArgs)
+        args.XEnqueue(New PadEventArgs(EventArgs.Empty))
+        Assert.Equal(2, args.Count)
+        Using a As New Button, b As New Button
+            Assert.True(New PadObject(a) = New PadObject(a))
+            Assert.False(New PadObject(a) = New PadObject(b))
+        End Using
+        args.Remove(New PadEventArgs(New EventArgs))
+        Assert.Equal(2, args.Count)
+    End Sub
+
+    <Fact>
     Sub DefaultLabelClones()
         Dim copy As Test.Label = CType(New Test.Label().Clone, Test.Label)
         Assert.Equal("", copy.str.Text)

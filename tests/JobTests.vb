@@ -53,6 +53,11 @@ Public Class JobTests
             Dim held As String = s.Info(2)
             s.Frames(2)
             Assert.Equal(held, s.Info(2))
+            ' Text that is not a number leaves the pause as it is.
+            s.Ctl(Of TextBox)("TextBoxSpeed").Text = ""
+            s.Click("ButtonRUN")
+            Assert.Equal(held, s.Info(2))
+            s.Ctl(Of TextBox)("TextBoxSpeed").Text = "2"
             s.Click("ButtonRUN")
             Assert.NotEqual(held, s.Info(2))
         End Using
@@ -130,6 +135,9 @@ Public Class JobTests
                 game.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, 360, 360))
                 Dim p As Drawing.Color = shot.GetPixel(180, 180)
                 Assert.True(p.G > 100 AndAlso p.B < p.G, p.ToString())
+                ' Its disc is filled with its lit fill colour (160, 192, 0), not its darker outline's.
+                p = shot.GetPixel(172, 172)
+                Assert.True(p.R > 200 AndAlso p.G > p.R AndAlso p.B < 50, p.ToString())
             End Using
         End Using
     End Sub
@@ -195,12 +203,12 @@ Public Class JobTests
             s.Start(New Date(2023, 7, 6), "ButtonOK")
             Assert.Equal(1.017, CType(s.Field("mp"), MassPoint())(3).x.Abs / AU, 3)
 
-            ' An edited file is read at the next rebuild: a circular Earth orbit.
+            ' An edited file is read at the next rebuild: a circular Earth orbit, after a blank line.
             Dim path As String = IO.Path.Combine("Content", "PlanetData.txt")
             Dim sjis As Text.Encoding = Text.Encoding.GetEncoding("Shift-JIS")
             Dim original As String = IO.File.ReadAllText(path, sjis)
             Try
-                IO.File.WriteAllText(path, original.Replace(",1.00000388,0.01670130,", ",1.00000388,0.00000000,"), sjis)
+                IO.File.WriteAllText(path, vbCrLf & original.Replace(",1.00000388,0.01670130,", ",1.00000388,0.00000000,"), sjis)
                 s.Start(New Date(2023, 1, 4), "ButtonOK")
                 Assert.Equal(1.0, CType(s.Field("mp"), MassPoint())(3).x.Abs / AU, 4)
             Finally
