@@ -135,9 +135,10 @@ Public Class JobTests
                 game.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, 360, 360))
                 Dim p As Drawing.Color = shot.GetPixel(180, 180)
                 Assert.True(p.G > 100 AndAlso p.B < p.G, p.ToString())
-                ' Its disc is filled with its lit fill colour (160, 192, 0), not its darker outline's.
+                ' Its disc is filled with its fill colour (160, 192, 0) lit, not its outline's (128, 160,
+                ' 0): red to green stays 0.83, not 0.80.
                 p = shot.GetPixel(172, 172)
-                Assert.True(p.R > 200 AndAlso p.G > p.R AndAlso p.B < 50, p.ToString())
+                Assert.True(p.G > 100 AndAlso p.B < 50 AndAlso p.R / p.G > 0.815, p.ToString())
             End Using
         End Using
     End Sub
