@@ -208,7 +208,7 @@ Public Class Game1
                     Case ENumPadMsg.MSG_CBOX_CHG
                         CheckBox1_CheckedChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
                     Case ENumPadMsg.MSG_LBOX_CHG
-                        ListBox1_CheckedChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
+                        ListBox1_SelectedIndexChanged(Pad.SenderCue.buf(0).Obj, Pad.EventArgsCue.buf(0).e)
                     Case ENumPadMsg.MSG_CLOSE
                         Me.Exit()
                 End Select
@@ -269,7 +269,7 @@ Public Class Game1
 
     End Sub
 
-    Private Sub ListBox1_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ListBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
         Dim Index As Integer
         If asteroid Then
