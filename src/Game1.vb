@@ -1017,9 +1017,11 @@ Public Class Game1
 
                     Dim nam As String = values(0)
                     ' Column layout: 0 name, 1 number, 2–7 epoch year, month, day, hour,
-                    ' minute, second, 8–14 orbital elements, 15 period, 16 rotation, 17–20
-                    ' mass, diameter, density, gravity. A row with fewer than 21 fields
-                    ' throws, and Parse follows the current culture's number format.
+                    ' minute, second, 8–17 semi-major axis, eccentricity, mean anomaly, mean
+                    ' motion, perihelion, aphelion, span factor, ascending node, inclination,
+                    ' argument of perihelion, 18–20 mass, radius, velocity scale. A row with
+                    ' fewer than 21 fields throws, and Parse follows the current culture's
+                    ' number format.
                     Dim num As Integer = Integer.Parse(values(1))
                     Dim y As Integer = Integer.Parse(values(2))
                     Dim m As Integer = Integer.Parse(values(3))
@@ -1030,29 +1032,27 @@ Public Class Game1
 
                     Dim Mean_distance As Double = Double.Parse(values(8))
                     Dim Eccentricity As Double = Double.Parse(values(9))
-                    Dim Inclination As Double = Double.Parse(values(10))
-                    Dim Mean_longitude As Double = Double.Parse(values(11))
-                    Dim Perihelion_longitude As Double = Double.Parse(values(12))
-                    Dim Ascending_longitude As Double = Double.Parse(values(13))
-                    Dim Longitude_epoch As Double = Double.Parse(values(14))
-                    ' This reads column 15 because the class constant PlanetsNum is 15 in this
-                    ' scope. Changing that constant moves the column that is read.
-                    Dim Period As Double = Double.Parse(values(PlanetsNum))
-                    Dim rotation As Double = Double.Parse(values(16))
+                    Dim Mean_anomaly As Double = Double.Parse(values(10))
+                    Dim Mean_motion As Double = Double.Parse(values(11))
+                    Dim Perihelion As Double = Double.Parse(values(12))
+                    Dim Aphelion As Double = Double.Parse(values(13))
+                    Dim Span_factor As Double = Double.Parse(values(14))
+                    Dim Ascending_node As Double = Double.Parse(values(15))
+                    Dim Inclination As Double = Double.Parse(values(16))
 
-                    Dim Mass As Double = Double.Parse(values(17))
-                    Dim Diameter As Double = Double.Parse(values(18))
-                    Dim density As Double = Double.Parse(values(19))
-                    Dim gravity As Double = Double.Parse(values(20))
+                    Dim Perihelion_argument As Double = Double.Parse(values(17))
+                    Dim Mass As Double = Double.Parse(values(18))
+                    Dim Radius As Double = Double.Parse(values(19))
+                    Dim Velocity_scale As Double = Double.Parse(values(20))
 
                     Dim dates As New DateTime(y, m, dd, h, n, s)
                     ' dn is the number of days from the row's epoch to the requested date. It
                     ' is negative when the date precedes the epoch.
                     Dim tspan As TimeSpan = dat - dates
                     Dim dn As Double = tspan.TotalDays
-                    planet(a) = New Planet(num, dn, dates, Mean_distance, Eccentricity, Inclination, Mean_longitude, Perihelion_longitude, Ascending_longitude, Longitude_epoch, Period, rotation, Mass, Diameter, density, gravity, rk.CNST_C)
+                    planet(a) = New Planet(num, dn, dates, Mean_distance, Eccentricity, Mean_anomaly, Mean_motion, Perihelion, Aphelion, Span_factor, Ascending_node, Inclination, Perihelion_argument, Mass, Radius, Velocity_scale, rk.CNST_C)
 
-                    mp(a) = New MassPoint(planet(a).x0, planet(a).v0, Diameter, density)
+                    mp(a) = New MassPoint(planet(a).x0, planet(a).v0, Mass, Radius)
 
                     ' Stops after row z, so only the first z + 1 data rows are used. Their
                     ' order fixes the body indices: 0 is the Sun and 1 is Mercury.
