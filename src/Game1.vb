@@ -406,17 +406,17 @@ Public Class Game1
         Dim num As Integer
         Dim det As Double
 
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If asteroid Then
-            PlanetsNum = 15
+            pn = PlanetsNum
         Else
-            PlanetsNum = 9
+            pn = PlanetsANum
         End If
 
         ' Finds the body nearest the camera. Each sphere's local matrix is brought into camera
         ' space by the inverse of Camera.Mat × CameraMat, and the length of its position is
         ' the distance.
-        For i = 0 To PlanetsNum - 1
+        For i = 0 To pn - 1
             Dim CO As New Matrix(4)
             CO = r3d.Camera.Mat
             CO *= r3d.CameraMat
@@ -432,9 +432,9 @@ Public Class Game1
             End If
         Next
 
-        ' List entry 0 means no target and entry k targets body k − 1. Indices above
-        ' PlanetsNum are ignored.
-        If Pad.ListBox1.SelectedIndex <= PlanetsNum Then
+        ' List entry 0 means no target and entry k targets body k − 1. Indices above the
+        ' body count pn are ignored.
+        If Pad.ListBox1.SelectedIndex <= pn Then
             If 0 < Pad.ListBox1.SelectedIndex Then
                 Dim z As Integer = Pad.ListBox1.SelectedIndex - 1
 
@@ -694,19 +694,19 @@ Public Class Game1
 
         ' Must be set before PlanetInit so that PlanetInit reads the data file.
         bfst = True
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If asteroid Then
-            PlanetsNum = 15
+            pn = PlanetsNum
         Else
-            PlanetsNum = 9
+            pn = PlanetsANum
         End If
         ' mp and planet are sized for the current body count before PlanetInit fills them by
         ' index.
-        ReDim mp(0 To PlanetsNum - 1)
+        ReDim mp(0 To pn - 1)
         theta = 0.0
         Dim r As Double = AU
-        ReDim planet(0 To PlanetsNum - 1)
-        PlanetInit(PlanetsNum - 1, dat)
+        ReDim planet(0 To pn - 1)
+        PlanetInit(pn - 1, dat)
         dt = 3600.0
         speed = dt
         time = -1.0
@@ -719,9 +719,9 @@ Public Class Game1
         Dim obj As New MyQueue(Of Sphere)
         ' One slot more than the body count: the last sphere marks the origin of the
         ' unit-vector axes.
-        ReDim Sphr(0 To PlanetsNum)
+        ReDim Sphr(0 To pn)
 
-        For i = 0 To PlanetsNum - 1
+        For i = 0 To pn - 1
             Dim mtr As New Material(0.25, 0.8)
             Dim t As New Label
             Dim v As New Vector(4, True)
@@ -836,7 +836,7 @@ Public Class Game1
         Next
 
         ' Line(0) holds the axes and Line(n) the orbit of body n. The Sun gets no orbit.
-        Line = New Line(PlanetsNum - 1) {}
+        Line = New Line(pn - 1) {}
         Dim lin As New MyQueue(Of Line)
         Dim lid(0 To 0) As LineData
 
@@ -862,14 +862,14 @@ Public Class Game1
         Dim v1 = New Vector(4, True)
         v1 = v1.ZeroVec
         Dim sd1 As New SphereData(v1, 37399.467675, New Microsoft.Xna.Framework.Color(1, 1, 1, 255), Microsoft.Xna.Framework.Color.Black, mtr1)
-        Sphr(PlanetsNum) = New Sphere(lcl, sd1, CR, 8.0)
-        obj.Enqueue(Sphr(PlanetsNum))
+        Sphr(pn) = New Sphere(lcl, sd1, CR, 8.0)
+        obj.Enqueue(Sphr(pn))
         Dim n As Integer = 1
-        While n <= PlanetsNum - 1
+        While n <= pn - 1
 
             ' Orbit colour splits at index 9: bodies 9 and above are drawn light green, the
             ' rest cyan.
-            SetLine(n, 9)
+            SetLine(n, PlanetsANum)
             lin.Enqueue(Line(n))
             n += 1
         End While
@@ -921,11 +921,11 @@ Public Class Game1
         SB.Draw(back, New Microsoft.Xna.Framework.Rectangle(0, 0, 360, 360), Color.White)
 
         Dim ttime As Double
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If asteroid Then
-            PlanetsNum = 15
+            pn = PlanetsNum
         Else
-            PlanetsNum = 9
+            pn = PlanetsANum
         End If
         ttime = time / 86400.0
         ' Simulated seconds per frame are 24 × speed. A speed entry of 1 gives speed = 3600
@@ -942,13 +942,13 @@ Public Class Game1
 
             ' Positions are recomputed from the elements at the absolute date, so changes of
             ' pace accumulate no error.
-            PlanetInit(PlanetsNum - 1, t)
+            PlanetInit(pn - 1, t)
 
         End If
 
         Dim mp1() As MassPoint = mp
         Dim m As New Matrix(4)
-        For i = 0 To PlanetsNum - 1
+        For i = 0 To pn - 1
             m = m.UnitMat
             m.x(1).x(0) = mp1(i).x.x(0)
             m.x(2).x(0) = mp1(i).x.x(1)
@@ -958,7 +958,7 @@ Public Class Game1
 
         MC.UpdateFrame()
         r3d.CameraMat = MC.m.Clone
-        If Pad.ListBox1.SelectedIndex <= PlanetsNum Then
+        If Pad.ListBox1.SelectedIndex <= pn Then
             If 0 < Pad.ListBox1.SelectedIndex Then
                 MC.m = r3d.LookAtMat(Pad.ListBox1.SelectedIndex - 1, True)
             End If
@@ -1209,19 +1209,19 @@ Public Class Game1
 
         d = pmp(i).x - sep
         dd = d.Abs
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If planet(i).m_a * AU / 100.0 < dd Then
             If asteroid Then
-                PlanetsNum = 15
+                pn = PlanetsNum
             Else
-                PlanetsNum = 9
+                pn = PlanetsANum
             End If
-            PlanetInit(PlanetsNum - 1, cdat)
+            PlanetInit(pn - 1, cdat)
 
             rk.Init(mp, dt)
 
-            Dim mp1(0 To PlanetsNum - 1) As MassPoint
-            For a = 0 To PlanetsNum - 1
+            Dim mp1(0 To pn - 1) As MassPoint
+            For a = 0 To pn - 1
                 mp1(a) = New MassPoint(3)
                 mp1(a) = rk.mp(a).Clone
             Next
@@ -1271,17 +1271,17 @@ Public Class Game1
         End If
 
         bfst = True
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If asteroid Then
-            PlanetsNum = 15
+            pn = PlanetsNum
         Else
-            PlanetsNum = 9
+            pn = PlanetsANum
         End If
-        ReDim mp(0 To PlanetsNum - 1)
+        ReDim mp(0 To pn - 1)
         theta = 0.0
         Dim r As Double = AU
-        ReDim planet(0 To PlanetsNum - 1)
-        PlanetInit(PlanetsNum - 1, dat)
+        ReDim planet(0 To pn - 1)
+        PlanetInit(pn - 1, dat)
         ' rk is seeded with a one-hour step and el with a one-day step. The first frame then
         ' sets dt to 0 until RUN.
         dt = 3600.0
@@ -1309,8 +1309,8 @@ Public Class Game1
 
         rk.Init(mp, dt)
 
-        Dim mp1(0 To PlanetsNum - 1) As MassPoint
-        For i As Integer = 0 To PlanetsNum - 1
+        Dim mp1(0 To pn - 1) As MassPoint
+        For i As Integer = 0 To pn - 1
             mp1(i) = New MassPoint(3)
             mp1(i) = rk.mp(i).Clone
         Next
@@ -1323,11 +1323,11 @@ Public Class Game1
         m = m.UnitMat
         sc.lcl.Enqueue(m)
         Dim obj As New MyQueue(Of Sphere)
-        ReDim Sphr(0 To PlanetsNum)
+        ReDim Sphr(0 To pn)
 
         Dim j As Integer
         j = 0
-        While j < PlanetsNum
+        While j < pn
             Dim mtr As New Material(0.25, 0.8)
             Dim t As New Label
             Dim v As New Vector(4, True)
@@ -1454,7 +1454,7 @@ Public Class Game1
             j += 1
         End While
 
-        Line = New Line(PlanetsNum - 1) {}
+        Line = New Line(pn - 1) {}
         Dim lin As New MyQueue(Of Line)
         Dim lid(0 To 0) As LineData
 
@@ -1477,12 +1477,12 @@ Public Class Game1
         Dim v1 = New Vector(4, True)
         v1 = v1.ZeroVec
         Dim sd1 As New SphereData(v1, 37399.467675, New Microsoft.Xna.Framework.Color(1, 1, 1, 255), Microsoft.Xna.Framework.Color.Black, mtr1)
-        Sphr(PlanetsNum) = New Sphere(lcl, sd1, CR, 8.0)
-        obj.Enqueue(Sphr(PlanetsNum))
+        Sphr(pn) = New Sphere(lcl, sd1, CR, 8.0)
+        obj.Enqueue(Sphr(pn))
         Dim n As Integer = 1
-        While n <= PlanetsNum - 1
+        While n <= pn - 1
 
-            SetLine(n, 9)
+            SetLine(n, PlanetsANum)
             lin.Enqueue(Line(n))
             n += 1
         End While
@@ -1548,11 +1548,11 @@ Public Class Game1
         ' ra is half of m_rb − m_ra. The distances (m_a ± ra) × AU bound which turning points
         ' are accepted.
         Dim ra As Double = (planet(i).m_rb - planet(i).m_ra) / 2.0
-        Dim PlanetsNum As Integer
+        Dim pn As Integer
         If asteroid Then
-            PlanetsNum = 15
+            pn = PlanetsNum
         Else
-            PlanetsNum = 9
+            pn = PlanetsANum
         End If
         If dt <> 0.0 Then
 
@@ -1571,7 +1571,7 @@ Public Class Game1
                 ' Recentres every body on the Sun after each step. The Sun (index 0) is
                 ' skipped here and only zeroed afterwards, so every body subtracts the same
                 ' pre-step Sun position.
-                For z = 1 To PlanetsNum - 1
+                For z = 1 To pn - 1
                     yz(z).x -= yz(0).x
                 Next
 
@@ -1664,7 +1664,7 @@ Public Class Game1
 
         Dim m As New Matrix(4)
         Dim k As Integer
-        For k = 0 To PlanetsNum - 1
+        For k = 0 To pn - 1
             m = m.UnitMat
             m.x(1).x(0) = yz(k).x.x(0)
             m.x(2).x(0) = yz(k).x.x(1)
@@ -1674,7 +1674,7 @@ Public Class Game1
 
         MC.UpdateFrame()
         r3d.CameraMat = MC.m.Clone
-        If Pad.ListBox1.SelectedIndex <= PlanetsNum Then
+        If Pad.ListBox1.SelectedIndex <= pn Then
             If 0 < Pad.ListBox1.SelectedIndex Then
                 MC.m = r3d.LookAtMat(Pad.ListBox1.SelectedIndex - 1, True)
             End If
