@@ -334,7 +334,6 @@ Public Class Game1
             ' In relative mode rk is re-seeded from its own current bodies, so the new step
             ' size takes effect without moving any body.
             For x = 0 To pn - 1
-                mp(x) = New MassPoint(3)
                 mp(x) = rk.mp(x).Clone
             Next
             rk.Init(mp, dt)
@@ -401,8 +400,7 @@ Public Class Game1
     Private Sub SetRate()
 
         ' minlen starts at Double.MaxValue, so the first body always becomes the nearest.
-        Const SR As Double = Double.MaxValue
-        Dim minlen As Double = SR
+        Dim minlen As Double = Double.MaxValue
         Dim num As Integer
         Dim det As Double
 
@@ -417,11 +415,9 @@ Public Class Game1
         ' space by the inverse of Camera.Mat × CameraMat, and the length of its position is
         ' the distance.
         For i = 0 To pn - 1
-            Dim CO As New Matrix(4)
-            CO = r3d.Camera.Mat
+            Dim CO As Matrix = r3d.Camera.Mat
             CO *= r3d.CameraMat
             CO = CO.InverseMat(det)
-            Dim mat As Matrix = CO.Clone
             CO *= r3d.Sphr.buf(i).Local.Mat
             CO = CO.Homogeneous
             Dim pos As Vector = CO.Pos
@@ -454,7 +450,7 @@ Public Class Game1
         Dim mindef As Double = Arrive * r3d.Sphr.buf(num).v.r / r3d.Sphr.buf(0).v.r
 
         If minlen < mindef Then
-            minlen = mindef * 1.0
+            minlen = mindef
         End If
         If 4986595690000.0 < minlen Then
             minlen = 4986595690000.0
@@ -561,7 +557,7 @@ Public Class Game1
             Dim t As DateTime = dat.AddDays(359.7501734906315 / planet(i).m_nperday * (j / s))
             Dim dn As Long = (t - planet(i).m_dat0).TotalDays
             Dim r As New Vector(2)
-            Dim theta As Double = planet(i).kepler(dn, r)
+            planet(i).kepler(dn, r)
             Dim sep As New Vector(3)
             sep.x(0) = r.x(0)
             sep.x(1) = r.x(1)
@@ -611,7 +607,6 @@ Public Class Game1
         Dim lcl As New Local
         m = m.UnitMat
         lcl.lcl.Enqueue(m)
-        Dim sc As New Local
         Line(i) = New Line(lcl, l, CR, 8.0)
 
     End Sub
@@ -704,7 +699,6 @@ Public Class Game1
         ' index.
         ReDim mp(0 To pn - 1)
         theta = 0.0
-        Dim r As Double = AU
         ReDim planet(0 To pn - 1)
         PlanetInit(pn - 1, dat)
         dt = 3600.0
@@ -907,14 +901,11 @@ Public Class Game1
 
     Private Sub UpdateFrameKepler(ByRef SB As SpriteBatch)
 
-        Const r As Double = AU
-
         If bfst Then
 
             bfst = False
             time = 0.0
             dt = 0.0
-            time = 0
 
         End If
 
@@ -946,13 +937,12 @@ Public Class Game1
 
         End If
 
-        Dim mp1() As MassPoint = mp
         Dim m As New Matrix(4)
         For i = 0 To pn - 1
             m = m.UnitMat
-            m.x(1).x(0) = mp1(i).x.x(0)
-            m.x(2).x(0) = mp1(i).x.x(1)
-            m.x(3).x(0) = mp1(i).x.x(2)
+            m.x(1).x(0) = mp(i).x.x(0)
+            m.x(2).x(0) = mp(i).x.x(1)
+            m.x(3).x(0) = mp(i).x.x(2)
             r3d.Sphr.buf(i).Local.lcl.buf(0) = m.Clone
         Next
 
@@ -1072,11 +1062,8 @@ Public Class Game1
             For i = 0 To z
                 Dim t As TimeSpan = dat - planet(i).m_dat0
                 Dim dn As Double = t.TotalDays
-                Dim rm As Double = AU
-                Dim dr As Double = 0.017453292519943
-                Dim dv As Double = 29780.0
                 Dim r1 As New Vector(2)
-                Dim theta As Double = planet(i).kepler(dn, r1)
+                planet(i).kepler(dn, r1)
 
                 planet(i).x0 = New Vector(3)
                 planet(i).x0.x(0) = r1.x(0)
@@ -1106,12 +1093,11 @@ Public Class Game1
                     ' CNST_C. Only the in-plane components are formed; they are then rotated
                     ' like the position.
                     Dim dex As Double = 15.0 / 60.0 / 24.0 * planet(i).m_t
-                    Dim v1 As New Vector(3)
                     Dim r3 As New Vector(2)
-                    Dim theta3 As Double = planet(i).kepler(dn + dex, r3)
+                    planet(i).kepler(dn + dex, r3)
                     Dim dr3 As Vector = r3 - r1
-                    planet(i).v0.x(0) = CType(dr3.x(0) / (900.0 * planet(i).m_t) / planet(i).CNST_C * planet(i).m_mv, Double)
-                    planet(i).v0.x(1) = CType(dr3.x(1) / (900.0 * planet(i).m_t) / planet(i).CNST_C * planet(i).m_mv, Double)
+                    planet(i).v0.x(0) = dr3.x(0) / (900.0 * planet(i).m_t) / planet(i).CNST_C * planet(i).m_mv
+                    planet(i).v0.x(1) = dr3.x(1) / (900.0 * planet(i).m_t) / planet(i).CNST_C * planet(i).m_mv
                     planet(i).v0.x(2) = 0.0
 
                     Dim v2 As New Vector(3)
@@ -1183,12 +1169,11 @@ Public Class Game1
         Dim cdat As DateTime = dat + tspan
         Dim d As Vector, dd As Double, a As Integer
         Const i As Integer = 1
-        Dim s As String = ""
 
         ' Assigning TotalDays to a Long rounds it to a whole day.
         Dim dn As Long = (cdat - planet(i).m_dat0).TotalDays
         Dim r As New Vector(2)
-        Dim theta As Double = planet(i).kepler(dn, r)
+        planet(i).kepler(dn, r)
         Dim sep As New Vector(3)
         sep.x(0) = r.x(0)
         sep.x(1) = r.x(1)
@@ -1222,7 +1207,6 @@ Public Class Game1
 
             Dim mp1(0 To pn - 1) As MassPoint
             For a = 0 To pn - 1
-                mp1(a) = New MassPoint(3)
                 mp1(a) = rk.mp(a).Clone
             Next
 
@@ -1279,7 +1263,6 @@ Public Class Game1
         End If
         ReDim mp(0 To pn - 1)
         theta = 0.0
-        Dim r As Double = AU
         ReDim planet(0 To pn - 1)
         PlanetInit(pn - 1, dat)
         ' rk is seeded with a one-hour step and el with a one-day step. The first frame then
@@ -1287,11 +1270,7 @@ Public Class Game1
         dt = 3600.0
         speed = dt
         time = -1.0
-        xxx = mp(1).x.Clone
-        ntime = 0.0
         hialt = mp(1).v.x(0)
-        hialt2 = mp(1).v.x(1)
-        rgt = True
         rgt = True
         rgt2 = True
         rgt3 = True
@@ -1311,7 +1290,6 @@ Public Class Game1
 
         Dim mp1(0 To pn - 1) As MassPoint
         For i As Integer = 0 To pn - 1
-            mp1(i) = New MassPoint(3)
             mp1(i) = rk.mp(i).Clone
         Next
 
@@ -1518,7 +1496,6 @@ Public Class Game1
     Private Sub UpdateFrameRelative(ByRef SB As SpriteBatch)
 
         Dim d, b, r As Double
-        Const m_a As Double = AU
 
         ' bfst is set by InitRelative. The first frame after it zeroes time and dt, so a fresh
         ' start stays still until RUN sets dt. Clearing bfst also makes later PlanetInit calls
@@ -1528,7 +1505,6 @@ Public Class Game1
             bfst = False
             time = 0.0
             dt = 0.0
-            time = 0
 
         End If
 
@@ -1537,9 +1513,7 @@ Public Class Game1
         Dim yz() As MassPoint = rk.mp
         Dim a As Double = Math.Abs(dt)
         d = time / 86400.0
-        Dim pzx As Vector = yz(1).x - yz(0).x
-        b = pzx.Abs
-        Dim dra As Double = 0.0005724679946541401 * a
+        b = (yz(1).x - yz(0).x).Abs
 
         Dim ang As Double = Math.Abs(86400.0 * (speed / 3600.0))
         ' Index 1 is Mercury, the body whose perihelion is tracked.
@@ -1592,7 +1566,7 @@ Public Class Game1
                 ' previous step. Growing after shrinking, with rgt still set, means a closest
                 ' approach was just passed. It only counts when b lies within (m_a + ra) × AU.
                 If hialt2 <= b And rgt Then
-                    If b <= (planet(i).m_a + ra) * m_a Then
+                    If b <= (planet(i).m_a + ra) * AU Then
                         ton = True
                         rgt = False
                         If rgt2 Then
@@ -1607,7 +1581,7 @@ Public Class Game1
                     ' Only a far point beyond (m_a − ra) × AU arms a new perihelion search.
                     ' rgt2 and rgt4 are set, and the running minimum restarts from this
                     ' distance.
-                    If (planet(i).m_a - ra) * m_a < b And Not rgt2 Then
+                    If (planet(i).m_a - ra) * AU < b And Not rgt2 Then
                         rgt2 = True
                         rgt4 = True
                         hialttmp = b
