@@ -40,7 +40,7 @@ Public Class Game1
 
     Dim bfst As Boolean
     Dim bld As Boolean
-    Dim xxx As Vector
+    Dim mercury0 As Vector
     Dim dms As Integer
     Dim r3d As Render3D
     Dim Sphr() As Sphere
@@ -67,7 +67,7 @@ Public Class Game1
     ''' 2.5 × AU, the zoom rate used when the nearest body is DZ / 3 away or farther.
     ''' </summary>
     Const ZR As Double = 373994676750.0
-    Dim BK As Boolean
+    Dim bKepler As Boolean
     ''' <summary>
     ''' 0.2 × AU, the arrival distance for a body the size of the Sun. SetRate scales it by
     ''' radius.
@@ -112,9 +112,9 @@ Public Class Game1
         Pad.MsgCue.Clear()
         Pad.SenderCue.Clear()
         Pad.EventArgsCue.Clear()
-        BK = Pad.RadioButton1.Checked
+        bKepler = Pad.RadioButton1.Checked
         dat = DateTime.Today
-        If Not BK Then
+        If Not bKepler Then
             InitRelative(False)
         Else
             InitKepler(False)
@@ -233,9 +233,9 @@ Public Class Game1
         GraphicsDevice.Clear(Color.Black)
 
         spriteBatch.Begin()
-        ' BK selects the mode: false integrates numerically, true places bodies on Kepler
+        ' bKepler selects the mode: false integrates numerically, true places bodies on Kepler
         ' orbits.
-        If Not BK Then
+        If Not bKepler Then
             UpdateFrameRelative(spriteBatch)
         Else
             UpdateFrameKepler(spriteBatch)
@@ -294,7 +294,7 @@ Public Class Game1
         Pad.ListBox1.SelectedIndex = 0
 
         asteroid = Pad.CheckBox1.Checked
-        If Not BK Then
+        If Not bKepler Then
             InitRelative(False)
         Else
             InitKepler(False)
@@ -304,7 +304,7 @@ Public Class Game1
 
     Private Sub ButtonSTART_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        If Not BK Then
+        If Not bKepler Then
             InitRelative(True)
         Else
             InitKepler(True)
@@ -321,7 +321,7 @@ Public Class Game1
         dt = 3600.0 * hours
         speed = dt
 
-        If Not BK Then
+        If Not bKepler Then
             Dim pn As Integer
             If asteroid Then
                 pn = PlanetsNum
@@ -386,8 +386,8 @@ Public Class Game1
 
         ' Ignored while bld is set. Switching mode rebuilds the scene without the date dialog.
         If Not bld Then
-            BK = Pad.RadioButton1.Checked
-            If Not BK Then
+            bKepler = Pad.RadioButton1.Checked
+            If Not bKepler Then
                 InitRelative(False)
             Else
                 InitKepler(False)
@@ -871,16 +871,16 @@ Public Class Game1
         lcl.lcl.Clear()
         m = m.UnitMat
         lcl.lcl.Enqueue(m)
-        Dim light() As Double = New Double(0 To 2) {}
-        light(0) = 0.0
-        light(1) = 0.0
-        light(2) = 1.0E-25
-        Dim ligtt As New Vector(4, True)
-        ligtt.x(0) = 1.0
-        ligtt.x(1) = -1.0
-        ligtt.x(2) = -1.0
-        ligtt.x(3) = 1.0
-        Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, light, Microsoft.Xna.Framework.Color.Black, ligtt, True)
+        Dim kd() As Double = New Double(0 To 2) {}
+        kd(0) = 0.0
+        kd(1) = 0.0
+        kd(2) = 1.0E-25
+        Dim ldir As New Vector(4, True)
+        ldir.x(0) = 1.0
+        ldir.x(1) = -1.0
+        ldir.x(2) = -1.0
+        ldir.x(3) = 1.0
+        Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, kd, Microsoft.Xna.Framework.Color.Black, ldir, True)
         r3d = New Render3D(sc, lin, obj, CR, 8.0, lit)
         Dim cc As New Matrix(4)
         cc = cc.UnitMat
@@ -1086,7 +1086,7 @@ Public Class Game1
                 planet(i).v0 = New Vector(3)
                 ' Only the integrator needs velocities. In Kepler mode v0 stays as freshly
                 ' created.
-                If Not BK Then
+                If Not bKepler Then
                     ' Velocity comes from a finite difference. A second Kepler position is
                     ' taken dex days later, where dex is 15 minutes × m_t. The displacement is
                     ' divided by the same span in seconds, 900 × m_t, and scaled by m_mv /
@@ -1278,7 +1278,7 @@ Public Class Game1
         ' hialt2 starts as the current Sun–Mercury distance so the first step has a distance
         ' to compare against. ntime starts at 1 and the angles start at 0.
         hialt2 = (mp(1).x - mp(0).x).Abs
-        xxx = mp(1).x.Clone
+        mercury0 = mp(1).x.Clone
         ntime = 1.0
         theta = 0.0
         theta2 = 0.0
@@ -1468,16 +1468,16 @@ Public Class Game1
         lcl.lcl.Clear()
         m = m.UnitMat
         lcl.lcl.Enqueue(m)
-        Dim light() As Double = New Double(0 To 2) {}
-        light(0) = 0.0
-        light(1) = 0.0
-        light(2) = 1.0E-25
-        Dim ligtt As New Vector(4, True)
-        ligtt.x(0) = 1.0
-        ligtt.x(1) = -1.0
-        ligtt.x(2) = -1.0
-        ligtt.x(3) = 1.0
-        Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, light, Microsoft.Xna.Framework.Color.Black, ligtt, True)
+        Dim kd() As Double = New Double(0 To 2) {}
+        kd(0) = 0.0
+        kd(1) = 0.0
+        kd(2) = 1.0E-25
+        Dim ldir As New Vector(4, True)
+        ldir.x(0) = 1.0
+        ldir.x(1) = -1.0
+        ldir.x(2) = -1.0
+        ldir.x(3) = 1.0
+        Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, kd, Microsoft.Xna.Framework.Color.Black, ldir, True)
         r3d = New Render3D(sc, lin, obj, CR, 8.0, lit)
         Dim cc As New Matrix(4)
         cc = cc.UnitMat
@@ -1510,12 +1510,12 @@ Public Class Game1
 
         SB.Draw(back, New Microsoft.Xna.Framework.Rectangle(0, 0, 360, 360), Color.White)
 
-        Dim yz() As MassPoint = rk.mp
+        Dim rkmp() As MassPoint = rk.mp
         Dim a As Double = Math.Abs(dt)
         d = time / 86400.0
-        b = (yz(1).x - yz(0).x).Abs
+        b = (rkmp(1).x - rkmp(0).x).Abs
 
-        Dim ang As Double = Math.Abs(86400.0 * (speed / 3600.0))
+        Dim span As Double = Math.Abs(86400.0 * (speed / 3600.0))
         ' Index 1 is Mercury, the body whose perihelion is tracked.
         Dim i As Integer = 1
 
@@ -1534,11 +1534,10 @@ Public Class Game1
             ' speed = 3600 the loop runs (86400 − 3600) / 3600 + 1 = 24 times per frame, so
             ' one frame advances one simulated day. Pause sets dt to 0, which skips the loop
             ' entirely.
-            For dts As Double = dt To ang Step a
+            For dts As Double = dt To span Step a
 
                 time += dt
                 d = time / 86400.0
-                Dim x1 As Vector = yz(i).x
 
                 rk.UpdateFrame()
 
@@ -1546,21 +1545,21 @@ Public Class Game1
                 ' skipped here and only zeroed afterwards, so every body subtracts the same
                 ' pre-step Sun position.
                 For z = 1 To pn - 1
-                    yz(z).x -= yz(0).x
+                    rkmp(z).x -= rkmp(0).x
                 Next
 
                 Dim x0 As New Vector(3, False)
 
                 x0 = x0.ZeroVec
-                yz(0).x = x0
-                Dim tempress As Vector = yz(i).x - yz(0).x
-                b = tempress.Abs
+                rkmp(0).x = x0
+                Dim sep As Vector = rkmp(i).x - rkmp(0).x
+                b = sep.Abs
                 Dim Enter As Boolean = False
                 Dim ton As Boolean = False
 
                 ' r is the angle Vector.Theta returns between the negated UnitVec(1) and the
                 ' Sun–Mercury vector. It is the angle recorded for a closest approach.
-                r = (tempress.UnitVec(1) * -1.0).Theta(tempress)
+                r = (sep.UnitVec(1) * -1.0).Theta(sep)
 
                 ' b is the current Sun–Mercury distance and hialt2 the distance from the
                 ' previous step. Growing after shrinking, with rgt still set, means a closest
@@ -1640,9 +1639,9 @@ Public Class Game1
         Dim k As Integer
         For k = 0 To pn - 1
             m = m.UnitMat
-            m.x(1).x(0) = yz(k).x.x(0)
-            m.x(2).x(0) = yz(k).x.x(1)
-            m.x(3).x(0) = yz(k).x.x(2)
+            m.x(1).x(0) = rkmp(k).x.x(0)
+            m.x(2).x(0) = rkmp(k).x.x(1)
+            m.x(3).x(0) = rkmp(k).x.x(2)
             r3d.Sphr.buf(k).Local.lcl.buf(0) = m.Clone
         Next
 

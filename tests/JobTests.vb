@@ -71,7 +71,7 @@ Public Class JobTests
             Dim day As Date = s.Shown
             s.Ctl(Of RadioButton)("RadioButton2").Checked = True
             s.Frames(1)
-            Assert.False(CBool(s.Field("BK")))
+            Assert.False(CBool(s.Field("bKepler")))
             Assert.Equal(day, s.Shown)
 
             Dim rk As RngKt = CType(s.Field("rk"), RngKt)
@@ -84,7 +84,7 @@ Public Class JobTests
 
             s.Ctl(Of RadioButton)("RadioButton1").Checked = True
             s.Frames(1)
-            Assert.True(CBool(s.Field("BK")))
+            Assert.True(CBool(s.Field("bKepler")))
             Assert.DoesNotContain(s.Info, Function(l) l.StartsWith("MercuryTh"))
         End Using
     End Sub
