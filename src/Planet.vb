@@ -171,14 +171,9 @@ Public Class Planet
         m_mv = amv
         CNST_C = ac
 
-        Dim GM As Double = 1.495978707E+11
-        Dim de As Double = 0.017453292519943
-        Dim rd As Double = 29780
-
-        Dim E0 As Double
         Dim x1 As Vector
         x1 = New Vector(2)
-        E0 = kepler(nday, x1)
+        kepler(nday, x1)
         x0 = New Vector(3)
         x0.x(0) = x1.x(0)
         x0.x(1) = x1.x(1)
@@ -198,17 +193,17 @@ Public Class Planet
         v0.x(1) = ((dv.x(1) / (60 * 15 * m_t)) / CNST_C) * m_mv
         v0.x(2) = 0
 
-        Dim xxx = New Vector(3)
+        Dim xw = New Vector(3)
         ' Any NaN component after the rotation resets the position to the origin.
-        ecliptic(x0.x(0), x0.x(1), xxx)
-        If (Double.IsNaN(xxx.x(0)) Or Double.IsNaN(xxx.x(1)) Or Double.IsNaN(xxx.x(2))) Then
+        ecliptic(x0.x(0), x0.x(1), xw)
+        If (Double.IsNaN(xw.x(0)) Or Double.IsNaN(xw.x(1)) Or Double.IsNaN(xw.x(2))) Then
             x0.x(0) = 0
             x0.x(1) = 0
             x0.x(2) = 0
         Else
-            x0.x(0) = xxx.x(0)
-            x0.x(1) = xxx.x(1)
-            x0.x(2) = xxx.x(2)
+            x0.x(0) = xw.x(0)
+            x0.x(1) = xw.x(1)
+            x0.x(2) = xw.x(2)
         End If
 
         ' The rotation is linear, so rotating the plane velocity gives the same result as
@@ -233,12 +228,11 @@ Public Class Planet
     ''' returns 0 with xx left as that zero vector.
     ''' </summary>
     Public Function kepler(nday As Double, ByRef xx As Vector) As Double
-        Dim GM As Double = 1.495978707E+11
+        Dim AU As Double = 1.495978707E+11
         Dim de As Double = 0.017453292519943
-        Dim c, E1, E2, E3, E4, E5, E6, nu, deg As Double
+        Dim c, E1, E2, E3, E4, E5, E6, nu As Double
         Dim n0 As Integer
         Dim n, rad, sq, s, e As Double
-        Dim rd As Double = 29780
 
         xx = xx.ZeroVec
         Dim ex, ey As Double
@@ -290,7 +284,6 @@ Public Class Planet
         s = sq * Math.Sin(e) / (Math.Cos(e) - m_e)
         nu = System.Math.Atan(s)
         If (Math.Cos(e) - m_e < 0) Then nu = nu + Math.PI
-        deg = nu / de
 
         ' Conic radius a(1-e^2)/(1+e*cos(nu)), with the plane x axis pointing to perihelion.
         rad = ((m_a) * (1 - E1)) / (1 + (m_e * Math.Cos(nu)))
@@ -298,10 +291,9 @@ Public Class Planet
         ey = rad * Math.Sin(nu)
 
         xx = New Vector(2)
-        ' 1.495978707e11 is the astronomical unit in metres, so m_a in astronomical units
-        ' gives metres.
-        xx.x(0) = ex * GM
-        xx.x(1) = ey * GM
+        ' m_a is in astronomical units, so scaling by AU gives metres.
+        xx.x(0) = ex * AU
+        xx.x(1) = ey * AU
         Return nu
 
     End Function
