@@ -53,43 +53,43 @@ Public Class MassPoint
         m1 = Me
         m2 = CType(obj, MassPoint)
         If(m1.mass <> m2.mass) Then
-            Flag = Flag Or CInt(1)
+            Flag = Flag Or 1
         End If
         If(m1.r <> m2.r) Then
-            Flag = Flag Or CInt(2)
+            Flag = Flag Or 2
         End If
         If(m1.x <> m2.x) Then
-            Flag = Flag Or CInt(4)
+            Flag = Flag Or 4
         End If
         If(m1.v <> m2.v) Then
-            Flag = Flag Or CInt(8)
+            Flag = Flag Or 8
         End If
         If(m1.va <> m2.va) Then
-            Flag = Flag Or CInt(16)
+            Flag = Flag Or 16
         End If
         If(m1.x0 <> m2.x0) Then
-            Flag = Flag Or CInt(32)
+            Flag = Flag Or 32
         End If
         If(m1.x1 <> m2.x1) Then
-            Flag = Flag Or CInt(64)
+            Flag = Flag Or 64
         End If
         If(m1.v1 <> m2.v1) Then
-            Flag = Flag Or CInt(128)
+            Flag = Flag Or 128
         End If
         If(m1.v2 <> m2.v2) Then
-            Flag = Flag Or CInt(256)
+            Flag = Flag Or 256
         End If
         If(m1.vn <> m2.vn) Then
-            Flag = Flag Or CInt(512)
+            Flag = Flag Or 512
         End If
         If(m1.w <> m2.w) Then
-            Flag = Flag Or CInt(1024)
+            Flag = Flag Or 1024
         End If
         If(m1.w1 <> m2.w1) Then
-            Flag = Flag Or CInt(2048)
+            Flag = Flag Or 2048
         End If
         If(m1.a <> m2.a) Then
-            Flag = Flag Or CInt(4096)
+            Flag = Flag Or 4096
         End If
         Return Flag
     End Function

@@ -842,7 +842,7 @@ Public Class Matrix
     ''' was the largest. Example: the identity gives (1, 0, 0, 0).
     ''' </summary>
     Public Function QT(ByRef b As Boolean) As Quaternion
-        Dim q, u As Double
+        Dim q As Double
         Dim mx As Matrix
         Dim ret As New Quaternion
         mx = DirectCast(Clone, Matrix)
