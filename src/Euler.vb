@@ -119,11 +119,11 @@ Public Class Euler
             End If
             Dim vAbs As Double = v.Abs
             Dim aAbs As Double = a.Abs
-            Dim taAabs_dt As Double = Math.Tanh(aAbs * dt)
+            Dim tanhAdt As Double = Math.Tanh(aAbs * dt)
             ' This is the relativistic sum of |v| and tanh(|a| dt). Because tanh is at most 1, mu
             ' exceeds 1 only when |v| already does. For |v| = 0, mu = tanh(|a| dt), and a*dt is
             ' never rescaled.
-            Dim mu As Double = (vAbs + taAabs_dt) / (vAbs * taAabs_dt + 1)
+            Dim mu As Double = (vAbs + tanhAdt) / (vAbs * tanhAdt + 1)
             Dim w As Vector = v + a * dt
             If 1 < mu Then
                 w /= mu
@@ -152,8 +152,8 @@ Public Class Euler
             End If
             Dim vAbs As Double = v.Abs
             Dim aAbs As Double = a.Abs
-            Dim taAabs_dt As Double = Math.Tanh(aAbs * dt)
-            Dim mu As Double = (vAbs + taAabs_dt) / (vAbs * taAabs_dt + 1)
+            Dim tanhAdt As Double = Math.Tanh(aAbs * dt)
+            Dim mu As Double = (vAbs + tanhAdt) / (vAbs * tanhAdt + 1)
             Dim w As Vector = v + a * dt
             If 1 < mu Then
                 w /= mu
@@ -195,7 +195,7 @@ Public Class Euler
                 Return w
             Else
                 'except v1 = 0,v0 = 0 normal vector addition for velocity
-                Dim axis As New Vector(3)
+                Dim sum As New Vector(3)
                 Dim v0Abs As Double = v0.Abs
                 Dim v1temp As New Vector(3)
                 Dim v0temp As New Vector(3)
@@ -208,8 +208,8 @@ Public Class Euler
                 v1temp.x(i) = 0
                 v0temp.x(i) = 0
                 ' preparation
-                Dim uv As Vector = axis.UnitVec(0)
-                Dim orig As Vector = v0temp.Cross(uv)
+                Dim uv As Vector = sum.UnitVec(0)
+                Dim axis As Vector = v0temp.Cross(uv)
                 Dim theta As Double = v0temp.Theta(uv)
                 ' A NaN angle falls back to v1's angle, then to no rotation.
                 If Double.IsNaN(theta) Then
@@ -217,33 +217,33 @@ Public Class Euler
                     If Double.IsNaN(theta) Then
                         theta = 0
                     Else
-                        v0temp = v1temp.RotAxis(orig, theta)
+                        v0temp = v1temp.RotAxis(axis, theta)
                     End If
                 Else
-                    v0temp = v0temp.RotAxis(orig, theta)
+                    v0temp = v0temp.RotAxis(axis, theta)
                 End If
-                v1temp = v1temp.RotAxis(orig, theta)
+                v1temp = v1temp.RotAxis(axis, theta)
                 ' Keeps the denominator 1 + v1x*v0Abs below off zero.
                 If v1temp.x(0) * v0Abs = -1 Then
                     v1temp.x(0) = -0.9999999999999999
                 End If
                 ' The formulas treat x as the direction of v0: the parallel part is (u + v)/(1 + u
                 ' v) and the transverse parts are scaled by sqrt(1 - v^2)/(1 + u v). That is why
-                ' both vectors are turned about orig by theta first and the result is turned back
+                ' both vectors are turned about axis by theta first and the result is turned back
                 ' by -theta.
-                axis.x(0) = (v1temp.x(0) + v0Abs) / (v1temp.x(0) * v0Abs + 1)
-                axis.x(1) = v1temp.x(1) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
-                axis.x(2) = v1temp.x(2) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
-                axis = axis.RotAxis(orig, -theta)
-                v1Abs = axis.Abs
+                sum.x(0) = (v1temp.x(0) + v0Abs) / (v1temp.x(0) * v0Abs + 1)
+                sum.x(1) = v1temp.x(1) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
+                sum.x(2) = v1temp.x(2) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
+                sum = sum.RotAxis(axis, -theta)
+                v1Abs = sum.Abs
                 v1Abs = DoubleCeil(v1Abs, 1)
                 If 1 < v1Abs Then
                     For i = 0 To v0.x.Length - 1
-                        w.x(i) = axis.x(i) / v1Abs
+                        w.x(i) = sum.x(i) / v1Abs
                     Next
                 Else
                     For i = 0 To v0.x.Length - 1
-                        w.x(i) = axis.x(i)
+                        w.x(i) = sum.x(i)
                     Next
                 End If
 
@@ -284,7 +284,7 @@ Public Class Euler
                 Return w
             Else
                 'except v1 = 0,v0 = 0 normal vector addition for velocity
-                Dim axis As New Vector(3)
+                Dim sum As New Vector(3)
                 Dim v0Abs As Double = v0.Abs
                 Dim v1temp As New Vector(3)
                 Dim v0temp As New Vector(3)
@@ -293,33 +293,33 @@ Public Class Euler
                     v0temp.x(i) = v0.x(i)
                 Next
                 ' preparation
-                Dim uv As Vector = axis.UnitVec(0)
-                Dim orig As Vector = v0temp.Cross(uv)
+                Dim uv As Vector = sum.UnitVec(0)
+                Dim axis As Vector = v0temp.Cross(uv)
                 Dim theta As Double = v0temp.Theta(uv)
                 If Double.IsNaN(theta) Then
                     theta = v1temp.Theta(uv)
                     If Double.IsNaN(theta) Then
                         theta = 0
                     Else
-                        v0temp = v1temp.RotAxis(orig, theta)
+                        v0temp = v1temp.RotAxis(axis, theta)
                     End If
                 Else
-                    v0temp = v0temp.RotAxis(orig, theta)
+                    v0temp = v0temp.RotAxis(axis, theta)
                 End If
-                v1temp = v1temp.RotAxis(orig, theta)
-                axis.x(0) = (v1temp.x(0) + v0Abs) / (v1temp.x(0) * v0Abs + 1)
-                axis.x(1) = v1temp.x(1) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
-                axis.x(2) = v1temp.x(2) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
-                axis = axis.RotAxis(orig, -theta)
-                v1Abs = axis.Abs
+                v1temp = v1temp.RotAxis(axis, theta)
+                sum.x(0) = (v1temp.x(0) + v0Abs) / (v1temp.x(0) * v0Abs + 1)
+                sum.x(1) = v1temp.x(1) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
+                sum.x(2) = v1temp.x(2) / (v1temp.x(0) * v0Abs + 1) * Math.Sqrt(1 - (v0Abs * v0Abs))
+                sum = sum.RotAxis(axis, -theta)
+                v1Abs = sum.Abs
                 v1Abs = DoubleCeil(v1Abs, 1)
                 If 1 < v1Abs Then
                     For i As Integer = 0 To v0.x.Length - 1
-                        w.x(i) = axis.x(i) / v1Abs
+                        w.x(i) = sum.x(i) / v1Abs
                     Next
                 Else
                     For i As Integer = 0 To v0.x.Length - 1
-                        w.x(i) = axis.x(i)
+                        w.x(i) = sum.x(i)
                     Next
                 End If
 
@@ -396,35 +396,35 @@ Public Class Euler
 
                 r(i, j) = dx(i, j).Abs 'approximate
 
-                Dim expector As New Vector(3)
+                Dim sep As New Vector(3)
                 Dim ra As New Vector(3)
                 Dim rb As New Vector(3)
                 Dim vi As New Vector(3)
                 Dim vj As New Vector(3)
                 Dim ai As Double
                 For k As Integer = 0 To dx(i, j).x.Length - 1
-                    expector.x(k) = dx(i, j).x(k)
+                    sep.x(k) = dx(i, j).x(k)
                     vi.x(k) = mp(i).v1.x(k)
                 Next
                 ' ra lies in the plane of dx and v and is perpendicular to dx, so vj is v
                 ' projected across the line between the masses. Only its magnitude feeds GetA.
                 ' With dx zero, vj stays a new zero vector.
-                If expector.Abs <> 0 Then
+                If sep.Abs <> 0 Then
                     ' When v equals dx their cross product would vanish, so UnitVec(0) is crossed
                     ' instead, or UnitVec(1) if dx equals UnitVec(0).
-                    If expector = vi Then
-                        If expector = rb.UnitVec(0) Then
-                            rb = expector.Cross(rb.UnitVec(1))
+                    If sep = vi Then
+                        If sep = rb.UnitVec(0) Then
+                            rb = sep.Cross(rb.UnitVec(1))
                         Else
-                            rb = expector.Cross(rb.UnitVec(0))
+                            rb = sep.Cross(rb.UnitVec(0))
                         End If
                     Else
-                        rb = expector.Cross(vi)
+                        rb = sep.Cross(vi)
                     End If
-                    If expector = rb Then
-                        ra = expector
+                    If sep = rb Then
+                        ra = sep
                     Else
-                        ra = expector.Cross(rb)
+                        ra = sep.Cross(rb)
                     End If
                     vj = vi.ProjectAxis(ra)
                 End If
@@ -435,23 +435,23 @@ Public Class Euler
                     av(i, j).x(k) = Am.x(k)
                 Next
                 For k As Integer = 0 To dx(i, j).x.Length - 1
-                    expector.x(k) = dx(i, j).x(k)
+                    sep.x(k) = dx(i, j).x(k)
                     vi.x(k) = mp(j).v1.x(k)
                 Next
-                If expector.Abs <> 0 Then
-                    If expector = vi Then
-                        If expector = rb.UnitVec(0) Then
-                            rb = expector.Cross(rb.UnitVec(1))
+                If sep.Abs <> 0 Then
+                    If sep = vi Then
+                        If sep = rb.UnitVec(0) Then
+                            rb = sep.Cross(rb.UnitVec(1))
                         Else
-                            rb = expector.Cross(rb.UnitVec(0))
+                            rb = sep.Cross(rb.UnitVec(0))
                         End If
                     Else
-                        rb = expector.Cross(vi)
+                        rb = sep.Cross(vi)
                     End If
-                    If expector = rb Then
-                        ra = expector
+                    If sep = rb Then
+                        ra = sep
                     Else
-                        ra = expector.Cross(rb)
+                        ra = sep.Cross(rb)
                     End If
                     vj = vi.ProjectAxis(ra)
                 End If
