@@ -607,7 +607,7 @@ Public Class Game1
         Dim lcl As New Local
         m = m.UnitMat
         lcl.lcl.Enqueue(m)
-        Line(i) = New Line(lcl, l, CR, 8.0)
+        Line(i) = New Line(lcl, l, CR, CB)
 
     End Sub
 
@@ -825,7 +825,7 @@ Public Class Game1
             m.x(2).x(0) = mp(i).x.x(1)
             m.x(3).x(0) = mp(i).x.x(2)
             lcl.lcl.Enqueue(m)
-            Sphr(i) = New Sphere(lcl, sd, CR, 8.0, t)
+            Sphr(i) = New Sphere(lcl, sd, CR, CB, t)
             obj.Enqueue(Sphr(i))
         Next
 
@@ -851,12 +851,12 @@ Public Class Game1
         lcl.lcl.Enqueue(m)
         ' SetAxis replaces the second matrix in this Local every frame with the camera
         ' rotation.
-        Line(0) = New Line(lcl, lid, CR, 8.0, t1, True)
+        Line(0) = New Line(lcl, lid, CR, CB, t1, True)
         lin.Enqueue(Line(0))
         Dim v1 = New Vector(4, True)
         v1 = v1.ZeroVec
         Dim sd1 As New SphereData(v1, 37399.467675, New Microsoft.Xna.Framework.Color(1, 1, 1, 255), Microsoft.Xna.Framework.Color.Black, mtr1)
-        Sphr(pn) = New Sphere(lcl, sd1, CR, 8.0)
+        Sphr(pn) = New Sphere(lcl, sd1, CR, CB)
         obj.Enqueue(Sphr(pn))
         Dim n As Integer = 1
         While n <= pn - 1
@@ -881,7 +881,7 @@ Public Class Game1
         ldir.x(2) = -1.0
         ldir.x(3) = 1.0
         Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, kd, Microsoft.Xna.Framework.Color.Black, ldir, True)
-        r3d = New Render3D(sc, lin, obj, CR, 8.0, lit)
+        r3d = New Render3D(sc, lin, obj, CR, CB, lit)
         Dim cc As New Matrix(4)
         cc = cc.UnitMat
         ' The camera starts DZ out along the third axis and is turned to look at body 0, the
@@ -1427,7 +1427,7 @@ Public Class Game1
             m.x(2).x(0) = mp(j).x.x(1)
             m.x(3).x(0) = mp(j).x.x(2)
             lcl.lcl.Enqueue(m)
-            Sphr(j) = New Sphere(lcl, sd, CR, 8.0, t)
+            Sphr(j) = New Sphere(lcl, sd, CR, CB, t)
             obj.Enqueue(Sphr(j))
             j += 1
         End While
@@ -1450,12 +1450,12 @@ Public Class Game1
         lcl.lcl.Enqueue(m)
         m = m.UnitMat
         lcl.lcl.Enqueue(m)
-        Line(0) = New Line(lcl, lid, CR, 8.0, t1, True)
+        Line(0) = New Line(lcl, lid, CR, CB, t1, True)
         lin.Enqueue(Line(0))
         Dim v1 = New Vector(4, True)
         v1 = v1.ZeroVec
         Dim sd1 As New SphereData(v1, 37399.467675, New Microsoft.Xna.Framework.Color(1, 1, 1, 255), Microsoft.Xna.Framework.Color.Black, mtr1)
-        Sphr(pn) = New Sphere(lcl, sd1, CR, 8.0)
+        Sphr(pn) = New Sphere(lcl, sd1, CR, CB)
         obj.Enqueue(Sphr(pn))
         Dim n As Integer = 1
         While n <= pn - 1
@@ -1478,7 +1478,7 @@ Public Class Game1
         ldir.x(2) = -1.0
         ldir.x(3) = 1.0
         Dim lit As New Light(Microsoft.Xna.Framework.Color.Black, Microsoft.Xna.Framework.Color.White, lcl, kd, Microsoft.Xna.Framework.Color.Black, ldir, True)
-        r3d = New Render3D(sc, lin, obj, CR, 8.0, lit)
+        r3d = New Render3D(sc, lin, obj, CR, CB, lit)
         Dim cc As New Matrix(4)
         cc = cc.UnitMat
         cc.x(3).x(0) = DZ
