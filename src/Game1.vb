@@ -720,97 +720,97 @@ Public Class Game1
             Dim t As New Label
             Dim v As New Vector(4, True)
             v = v.ZeroVec
-            Dim c2 As Microsoft.Xna.Framework.Color = Nothing
-            Dim c1 As Microsoft.Xna.Framework.Color = Nothing
+            Dim vcol As Microsoft.Xna.Framework.Color = Nothing
+            Dim tcol As Microsoft.Xna.Framework.Color = Nothing
             Select Case i
                 Case 0
-                    c2 = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(255, 192, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(255, 192, 0, 255)
                     t = New Label("太陽(Sun)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     mtr = New Material(0.25, 0.8, True)
                     Exit Select
                 Case 1
-                    c2 = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(192, 192, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 192, 192, 255)
                     t = New Label("水星(Mercury)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 2
-                    c2 = New Microsoft.Xna.Framework.Color(0, 128, 160, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 128, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
                     t = New Label("金星(Venus)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 3
-                    c2 = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(0, 192, 255, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 192, 255, 255)
                     t = New Label("地球(Earth)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 4
-                    c2 = New Microsoft.Xna.Framework.Color(160, 128, 0, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 128, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
                     t = New Label("火星(Mars)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 5
-                    c2 = New Microsoft.Xna.Framework.Color(128, 160, 0, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(128, 160, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
                     t = New Label("木星(Jupiter)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 6
-                    c2 = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(192, 255, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 255, 0, 255)
                     t = New Label("土星(Saturn)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 7
-                    c2 = New Microsoft.Xna.Framework.Color(0, 160, 128, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 160, 128, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
                     t = New Label("天王星(Uranus)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 8
-                    c2 = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(0, 255, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 255, 192, 255)
                     t = New Label("海王星(Neptune)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 9
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
                     t = New Label("冥王星(Pluto)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 10
-                    c2 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("セレス(ceres)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 11
-                    c2 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("パラス(pallas)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 12
-                    c2 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("ジュノー(juno)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 13
-                    c2 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("ヴェスタ(vesta)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
                 Case 14
-                    c2 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("キロン(chiron)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
                     Exit Select
@@ -818,7 +818,7 @@ Public Class Game1
 
             ' The sphere radius comes from the mass point's r. Its local matrix carries the
             ' position in column 0 of rows 1–3.
-            Dim sd As New SphereData(v, mp(i).r, c2, c1, mtr)
+            Dim sd As New SphereData(v, mp(i).r, vcol, tcol, mtr)
             lcl.lcl.Clear()
             m = m.UnitMat
             m.x(1).x(0) = mp(i).x.x(0)
@@ -1310,117 +1310,117 @@ Public Class Game1
             Dim t As New Label
             Dim v As New Vector(4, True)
             v = v.ZeroVec
-            Dim c1 As Microsoft.Xna.Framework.Color = Nothing
-            Dim c2 As Microsoft.Xna.Framework.Color = Nothing
+            Dim vcol As Microsoft.Xna.Framework.Color = Nothing
+            Dim tcol As Microsoft.Xna.Framework.Color = Nothing
             Select Case j
                 Case 0
-                    c1 = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(255, 192, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(255, 192, 0, 255)
                     t = New Label("太陽(Sun)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     mtr = New Material(0.25, 0.8, True)
                     Exit Select
                 Case 1
-                    c1 = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(192, 192, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 192, 192, 255)
                     t = New Label("水星(Mercury)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 2
-                    c1 = New Microsoft.Xna.Framework.Color(0, 128, 160, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 128, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
                     t = New Label("金星(Venus)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 3
-                    c1 = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(0, 192, 255, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 160, 192, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 192, 255, 255)
                     t = New Label("地球(Earth)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 4
-                    c1 = New Microsoft.Xna.Framework.Color(160, 128, 0, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 128, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 160, 0, 255)
                     t = New Label("火星(Mars)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 5
-                    c1 = New Microsoft.Xna.Framework.Color(128, 160, 0, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(128, 160, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
                     t = New Label("木星(Jupiter)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 6
-                    c1 = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(192, 255, 0, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(160, 192, 0, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(192, 255, 0, 255)
                     t = New Label("土星(Saturn)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 7
-                    c1 = New Microsoft.Xna.Framework.Color(0, 160, 128, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 160, 128, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
                     t = New Label("天王星(Uranus)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 8
-                    c1 = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(0, 255, 192, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(0, 192, 160, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(0, 255, 192, 255)
                     t = New Label("海王星(Neptune)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 9
-                    c1 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(160, 160, 160, 255)
                     t = New Label("冥王星(Pluto)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 10
-                    c1 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("セレス(ceres)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 11
-                    c1 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("パラス(pallas)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 12
-                    c1 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("ジュノー(juno)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 13
-                    c1 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("ヴェスタ(vesta)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
                 Case 14
-                    c1 = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
-                    c2 = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
+                    vcol = New Microsoft.Xna.Framework.Color(64, 64, 64, 255)
+                    tcol = New Microsoft.Xna.Framework.Color(128, 128, 128, 255)
                     t = New Label("キロン(chiron)", New System.Windows.Point(8.0, 0.0), Microsoft.Xna.Framework.Color.Green)
                     InitParagraph(t.str)
 
                     Exit Select
             End Select
-            Dim sd As New SphereData(v, mp(j).r, c1, c2, mtr)
+            Dim sd As New SphereData(v, mp(j).r, vcol, tcol, mtr)
             lcl.lcl.Clear()
             m = m.UnitMat
             m.x(1).x(0) = mp(j).x.x(0)
