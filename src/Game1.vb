@@ -541,7 +541,7 @@ Public Class Game1
 
     End Sub
 
-    Private Overloads Sub SetLine(ByVal i As Integer, ByVal ii As Integer)
+    Private Overloads Sub SetLine(ByVal i As Integer, ByVal minor As Integer)
 
         Const s As Integer = 48
         Dim l(0 To s - 1) As LineData
@@ -582,7 +582,7 @@ Public Class Game1
             l(j - 1) = New LineData
             l(j - 1).v(0) = p0.Clone
             l(j - 1).v(1) = p2.Clone
-            If ii <= i Then
+            If minor <= i Then
                 l(j - 1).vcol = Microsoft.Xna.Framework.Color.LightGreen
             Else
                 l(j - 1).vcol = Microsoft.Xna.Framework.Color.Cyan
@@ -597,7 +597,7 @@ Public Class Game1
         l(s - 1) = New LineData
         l(s - 1).v(0) = p1.Clone
         l(s - 1).v(1) = p2.Clone
-        If ii <= i Then
+        If minor <= i Then
             l(s - 1).vcol = Microsoft.Xna.Framework.Color.LightGreen
         Else
             l(s - 1).vcol = Microsoft.Xna.Framework.Color.Cyan
