@@ -223,7 +223,7 @@ Public Class Render3D
 	''' position.
 	''' </summary>
 	Function LookAtMat(ByVal ni As Integer, ByVal nb As Boolean) As Matrix 'when rendering, judge sphere or polygon
-		Dim camerac, lookatc, zaxis, upaxis, normal, mat As Vector
+		Dim camerac, lookatc, zaxis, upaxis, normal, xaxis As Vector
 		Dim c1, c2 As New Matrix(4)
 		Dim p As Vector, sp As Sphere, pl As Polygon
 
@@ -244,12 +244,12 @@ Public Class Render3D
 		' UnitVec(3) replaces UnitVec(1) in that case. The test is exact equality.
 		If zaxis = p Or zaxis = p * -1 Then : upaxis = normal.Clone : Else : upaxis = p.Clone : End If   'if z-axis= world y-axis
 		' This vector, perpendicular to the view direction, is what gets passed as up.
-		mat = zaxis.Cross(upaxis) : mat = (mat.Homogeneous).NormalVec
+		xaxis = zaxis.Cross(upaxis) : xaxis = (xaxis.Homogeneous).NormalVec
 
-		Return LookAtMat(camerac, lookatc, mat)
+		Return LookAtMat(camerac, lookatc, xaxis)
 	End Function
 	Function LookAtMat(ByVal v As Vector) As Matrix 'for other
-		Dim zaxis, upaxis, normal, c1, camerac, lookatc, mat As Vector
+		Dim zaxis, upaxis, normal, c1, camerac, lookatc, xaxis As Vector
 		Dim t As New Matrix(4)
 
 		t = Camera.Mat : t *= CameraMat
@@ -261,9 +261,9 @@ Public Class Render3D
 		c1 = New Vector(4, True) : c1 = c1.UnitVec(1) : normal = New Vector(4, True) : normal = normal.UnitVec(3)
 
 		If zaxis = c1 Or zaxis = c1 * -1 Then : upaxis = normal.Clone : Else : upaxis = c1.Clone : End If 'if z-axis= world y-axis
-		mat = zaxis.Cross(upaxis) : mat = (mat.Homogeneous).NormalVec
+		xaxis = zaxis.Cross(upaxis) : xaxis = (xaxis.Homogeneous).NormalVec
 
-		Return LookAtMat(camerac, lookatc, mat)
+		Return LookAtMat(camerac, lookatc, xaxis)
 	End Function
 	Function LookAtMat2(ByVal v As Vector) As Matrix
 		Dim t, tt As Matrix
