@@ -56,7 +56,8 @@ Public Class Game1
     ''' </summary>
     Const DZ As Double = 14959787070000.0
     ''' <summary>
-    ''' AU / 1,000,000. It is passed as the scale to every Sphere, Line and Render3D.
+    ''' AU / 1,000,000. It is passed as the range, with CB as the base, to every Sphere, Line
+    ''' and Render3D.
     ''' </summary>
     Const CR As Double = 149597.8707
     Const CB As Double = 8.0#
